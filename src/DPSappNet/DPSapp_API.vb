@@ -202,18 +202,18 @@ Public Class DPSapp_API
         Dim byteArray As Byte() = Encoding.ASCII.GetBytes(POST)
         ' ContentLength must equal the exact byte count that is written below.
         request.ContentLength = byteArray.Length
-        Dim dataStream1 As Stream = request.GetRequestStream()
-        dataStream1.Write(byteArray, 0, byteArray.Length)
+        Using dataStream1 As Stream = request.GetRequestStream()
+            dataStream1.Write(byteArray, 0, byteArray.Length)
+        End Using
 
 
         ' There is no handler here, so a WebException for an error status or a timeout reaches the
         ' caller.
         response = CType(request.GetResponse(), HttpWebResponse)
-        ' The reply is decoded with the system's default ANSI code page.
-        Dim reader = New StreamReader(response.GetResponseStream, System.Text.Encoding.Default)
+        ' The reply is decoded as UTF-8.
+        Dim reader = New StreamReader(response.GetResponseStream, System.Text.Encoding.UTF8)
         newRe = reader.ReadToEnd()
 
-        dataStream1.Close()
         response.Close()
 
         Return newRe
