@@ -86,7 +86,6 @@ Public Class DPSapp_API
 
         ' Rewind first, or the read below starts at the end and copies nothing.
         ms.Position = 0
-        Dim ms2 As New MemoryStream()
         Dim compressed(ms.Length - 1) As Byte
         ms.Read(compressed, 0, compressed.Length)
 
@@ -145,8 +144,6 @@ Public Class DPSapp_API
     Public Function GetCommand(ByVal sn As String, ByVal mkey As String, ByVal clientTime As String) As String Implements IDPSapp_API.GetCommand
         Dim re As String
         Dim post_data As String = ""
-        Dim strTemp As String = ""
-        post_data = ""
         post_data += "sn=" & CreateBase64(sn) & "&"
         post_data += "mkey=" & CreateBase64(mkey) & "&"
         post_data += "client_time=" & CreateBase64(clientTime)
@@ -157,9 +154,7 @@ Public Class DPSapp_API
     Public Function executeCommand(ByVal mkey As String, ByVal sn As String, ByVal cId As String, ByVal sId As String) As String Implements IDPSapp_API.executeCommand
         Dim re As String
         Dim post_data As String = ""
-        Dim strTemp As String = ""
 
-        post_data = ""
         post_data += "mkey=" & CreateBase64(mkey) & "&"
         post_data += "sn=" & CreateBase64(sn) & "&"
         post_data += "c_id=" & CreateBase64(cId) & "&"
@@ -171,8 +166,6 @@ Public Class DPSapp_API
     Public Function GetIPaddress() As String Implements IDPSapp_API.GetIPaddress
         Dim re As String
         Dim post_data As String = ""
-        Dim strTemp As String = ""
-        post_data = ""
         ' This reuses the same helper with an empty body, so the IP lookup is a zero-byte POST
         ' over plain HTTP.
         re = PostData_Get_Cookie(IPUrl, post_data)
