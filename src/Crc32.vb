@@ -64,7 +64,7 @@ Public Class Crc32
             ' The low byte of the CRC XOR the input byte is at most 255, so it always fits a Byte
             ' index.
             byIndex = CType((crc And &HFF) Xor bytes(i), Byte)
-            crc = CType((crc >> 8) Xor table(byIndex), UInteger)
+            crc = (crc >> 8) Xor table(byIndex)
         Next
         Return Not crc
     End Function
