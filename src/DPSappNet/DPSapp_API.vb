@@ -175,7 +175,7 @@ Public Class DPSapp_API
 #Region "HTTP_method"
     Private Function PostData_Get_Cookie(ByRef URL As String, ByRef POST As String) As String
         ' A new container is made per call, so no cookie carries over to the next request.
-        Dim cookieContainers = New CookieContainer()
+        Dim cookieContainer = New CookieContainer()
         Dim newRe As String
 
         Dim request = CType(Net.WebRequest.Create(URL), HttpWebRequest)
@@ -187,7 +187,7 @@ Public Class DPSapp_API
         request.Timeout = 12000
         request.ContentType = "application/x-www-form-urlencoded"
         request.Referer = URL
-        request.CookieContainer = cookieContainers
+        request.CookieContainer = cookieContainer
         ' The body goes out with the headers instead of waiting for a 100 Continue reply.
         request.ServicePoint.Expect100Continue = False
 
@@ -195,8 +195,8 @@ Public Class DPSapp_API
         Dim byteArray As Byte() = Encoding.ASCII.GetBytes(POST)
         ' ContentLength must equal the exact byte count that is written below.
         request.ContentLength = byteArray.Length
-        Using dataStream1 As Stream = request.GetRequestStream()
-            dataStream1.Write(byteArray, 0, byteArray.Length)
+        Using dataStream As Stream = request.GetRequestStream()
+            dataStream.Write(byteArray, 0, byteArray.Length)
         End Using
 
 
